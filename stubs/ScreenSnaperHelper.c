@@ -96,7 +96,7 @@ static void *capture(Display *dpy, Window win, XRectangle r)
 /* 0 the whole screen, 1 the active window, 2 a region the user drags out; else NULL. */
 void *GetSnapType(int type)
 {
-    static unsigned long token;
+    unsigned long token;
     StartupInput input = { 1, NULL, 0, 0 };
     Display *dpy = XOpenDisplay(NULL);
     XErrorHandler previous;

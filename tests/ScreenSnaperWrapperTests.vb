@@ -43,6 +43,12 @@ Public Class ScreenSnaperWrapperTests
         Next
     End Function
 
+    Private Function SavedSize() As Size
+        Using Snap As New Bitmap(FileName)
+            Return Snap.Size
+        End Using
+    End Function
+
     <Fact>
     Public Sub DesktopToClipboard()
         Assert.True(Snaper.GetSnap(0, ScreenSnaperWrapper.eSnapMode.ToClipBoard))
@@ -65,9 +71,7 @@ Public Class ScreenSnaperWrapperTests
             Cursor.Position = New Point(400, 250)
             Assert.True(SnapToFile(1))
         End Using
-        Using Snap As New Bitmap(FileName)
-            Assert.Equal(New Size(240, 120), Snap.Size)
-        End Using
+        Assert.Equal(New Size(240, 120), SavedSize())
     End Sub
 
     <Fact>
@@ -79,9 +83,7 @@ Public Class ScreenSnaperWrapperTests
         Finally
             Dragger.Kill()
         End Try
-        Using Snap As New Bitmap(FileName)
-            Assert.Equal(New Size(100, 50), Snap.Size)
-        End Using
+        Assert.Equal(New Size(100, 50), SavedSize())
     End Sub
 
     <Theory>
