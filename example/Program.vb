@@ -1,5 +1,4 @@
-' Plays the desktop gadget's part, which loads ScreenSnaperWrapper over COM: the snap type and
-' mode come as integers on the command line, as a COM client passes them.
+' Plays the gadget: the snap type and mode come as integers, as over COM.
 Module Program
     <STAThread>
     Sub Main(ByVal args As String())

@@ -1,6 +1,5 @@
-/* Stand-in for the Windows ScreenSnaperHelper.dll, for Mono on X11. GetSnapType captures the
-   display that $DISPLAY names (a 24-bit TrueColor screen) into a libgdiplus bitmap: under Mono
-   that is the handle Image.FromHbitmap takes, and the one stubs/gdi32.c's DeleteObject frees. */
+/* Stand-in for the Windows ScreenSnaperHelper.dll, for Mono on X11: GetSnapType captures the
+   24-bit display into a libgdiplus bitmap, the handle Mono's Image.FromHbitmap takes. */
 #include <stdlib.h>
 #include <X11/Xlib.h>
 #include <X11/Xutil.h>
@@ -14,8 +13,7 @@ int GdipDisposeImage(void *image);
 
 static int ignore_error(Display *dpy, XErrorEvent *e) { return 0; }
 
-/* The top-level window (child of the root) that holds the focus, or that is under the pointer
-   where the focus is PointerRoot; None where there is no such window. */
+/* The top-level window that holds the focus, or is under the pointer if that has it. */
 static Window active_window(Display *dpy, Window root)
 {
     Window win, parent, r, *children;
@@ -40,8 +38,7 @@ static XRectangle span(int x0, int y0, int x1, int y1)
     return r;
 }
 
-/* Grabs the pointer with a crosshair: the user presses, drags and releases, and an outline
-   follows the drag. */
+/* The user presses, drags and releases the grabbed pointer; an outline follows. */
 static XRectangle drag_region(Display *dpy, Window root)
 {
     XGCValues v = { .function = GXxor, .foreground = WhitePixel(dpy, 0), .subwindow_mode = IncludeInferiors };
@@ -62,7 +59,6 @@ static XRectangle drag_region(Display *dpy, Window root)
                 x0 = ev.xbutton.x_root;
                 y0 = ev.xbutton.y_root;
             }
-            /* A motion event has its x_root and y_root where a button event has them. */
             r = span(x0, y0, ev.xbutton.x_root, ev.xbutton.y_root);
             if (ev.type != ButtonRelease)
                 XDrawRectangle(dpy, root, gc, r.x, r.y, r.width, r.height);
@@ -73,14 +69,14 @@ static XRectangle drag_region(Display *dpy, Window root)
     return r;
 }
 
-/* Copies a rectangle of a window into a libgdiplus bitmap that owns its pixels; NULL when empty. */
+/* A bitmap that owns a copy of the rectangle's pixels; NULL when empty. */
 static void *capture(Display *dpy, Window win, XRectangle r)
 {
     void *scan = NULL, *bitmap = NULL;
     XImage *image = r.width && r.height ? XGetImage(dpy, win, r.x, r.y, r.width, r.height, AllPlanes, ZPixmap) : NULL;
     int x, y;
     if (!image) return NULL;
-    /* The X of BGRX comes as 0, which libgdiplus would save as alpha: it is made opaque. */
+    /* libgdiplus would save BGRX's X, which comes as 0, as alpha. */
     for (y = 0; y < r.height; y++)
         for (x = 0; x < r.width; x++)
             image->data[y * image->bytes_per_line + 4 * x + 3] = (char)0xFF;

@@ -1,5 +1,4 @@
-/* Stand-in for gdi32.dll's DeleteObject, for Mono on X11: the handles that stubs/ScreenSnaperHelper.c
-   hands out are libgdiplus bitmaps, so freeing one is disposing of that image. */
+/* Stand-in for gdi32.dll's DeleteObject, for Mono: it frees ScreenSnaperHelper.c's bitmaps. */
 int GdipDisposeImage(void *image);
 
 int DeleteObject(void *handle)
