@@ -69,7 +69,9 @@ Public Class ScreenSnaperWrapper
         Try
             ' FromHbitmap copies the pixels into a new Bitmap, and passing True keeps the
             ' clipboard data after this process exits.
-            Clipboard.SetDataObject(Image.FromHbitmap(hBitmap), True)
+            Using Snap As Bitmap = Image.FromHbitmap(hBitmap)
+                Clipboard.SetDataObject(Snap, True)
+            End Using
         Catch ex As Exception
             Status = False
         End Try
@@ -104,7 +106,9 @@ Public Class ScreenSnaperWrapper
             ' Cancelling the dialog returns False, the same as a failed save.
             If sfd.ShowDialog() = DialogResult.OK Then
                 'If yes then save to the selected file specifing the image format
-                Image.FromHbitmap(hBitmap).Save(sfd.FileName, GetImageFormat(sfd.FileName))
+                Using Snap As Bitmap = Image.FromHbitmap(hBitmap)
+                    SaveSnap(Snap, sfd.FileName, GetImageFormat(sfd.FileName))
+                End Using
             Else
                 Status = False
             End If
@@ -119,6 +123,35 @@ Public Class ScreenSnaperWrapper
 
         Return Status
     End Function
+
+    ''' <summary>
+    ''' Saves a snap; GDI+ has no metafile encoder, so a metafile is written to draw the snap's DIB
+    ''' </summary>
+    Private Sub SaveSnap(ByVal Snap As Bitmap, ByVal FileName As String, ByVal Format As ImageFormat)
+        Dim Wmf As Boolean = Format.Equals(ImageFormat.Wmf), Bmp As New IO.MemoryStream
+        If Not Wmf AndAlso Not Format.Equals(ImageFormat.Emf) Then
+            Snap.Save(FileName, Format)
+            Return
+        End If
+        ' The DIB is the BMP after its 14-byte file header, with its pixels Info bytes in.
+        Snap.Save(Bmp, ImageFormat.Bmp)
+        Dim Dib() As Byte = Bmp.ToArray(), W As Integer = Snap.Width, H As Integer = Snap.Height
+        Dim Size As Integer = Dib.Length - 14, Info As Integer = BitConverter.ToInt32(Dib, 10) - 14, Words As Integer = 14 + Size \ 2
+        ' WMF words: placeable header at 96 per inch with its checksum, header, META_STRETCHDIB;
+        ' EMF: EMR_HEADER at 96 dpi, EMR_STRETCHDIBITS. The DIB and an EOF record follow.
+        Dim Head() As Integer = If(Wmf, {&HCDD7, &H9AC6, 0, 0, 0, W, H, 96, 0, 0, &H5711 Xor W Xor H Xor 96, 1, 9, &H300,
+            (Words + 12) And &HFFFF, (Words + 12) >> 16, 0, Words And &HFFFF, Words >> 16, 0, Words And &HFFFF, Words >> 16,
+            &HF43, &H20, &HCC, 0, H, W, 0, 0, H, W, 0, 0}, {1, 88, 0, 0, W - 1, H - 1, 0, 0, W * 2540 \ 96, H * 2540 \ 96,
+            &H464D4520, &H10000, Size + 188, 3, 1, 0, 0, 0, 960, 960, 254, 254, 81, Size + 80, 0, 0, W - 1, H - 1, 0, 0, 0, 0,
+            W, H, 80, Info, 80 + Info, Size - Info, 0, &HCC0020, W, H})
+        Using Writer As New IO.BinaryWriter(IO.File.Create(FileName))
+            For Each Value As Integer In Head
+                If Wmf Then Writer.Write(CUShort(Value)) Else Writer.Write(Value)
+            Next
+            Writer.Write(Dib, 14, Size)
+            Writer.Write(If(Wmf, New Byte() {3, 0, 0, 0, 0, 0}, New Byte() {14, 0, 0, 0, 20, 0, 0, 0, 0, 0, 0, 0, 16, 0, 0, 0, 20, 0, 0, 0}))
+        End Using
+    End Sub
 
     ''' <summary>
     ''' Retrieves the image format from a given file

@@ -76,7 +76,7 @@ Public Class ScreenSnaperWrapperTests
 
     <Fact>
     Public Sub RegionToImage()
-        ' Drags again until the snap is taken, as the pointer is grabbed only once GetSnap runs.
+        ' Drags in a loop, as GetSnap grabs the pointer later.
         Dim Dragger As Process = Process.Start("sh", "-c ""while xdotool mousemove 10 20 mousedown 1 mousemove 110 70 mouseup 1 sleep 1; do :; done""")
         Try
             Assert.True(SnapToFile(2))
@@ -90,6 +90,8 @@ Public Class ScreenSnaperWrapperTests
     <InlineData(".JPG", "FF-D8")>
     <InlineData(".gif", "47-49")>
     <InlineData(".tif", "49-49")>
+    <InlineData(".emf", "01-00")>
+    <InlineData(".wmf", "D7-CD")>
     <InlineData("", "42-4D")>
     <InlineData(".xyz", "89-50")>
     Public Sub FormatFollowsExtension(ByVal Extension As String, ByVal Leading As String)
